@@ -189,6 +189,15 @@ Partial Public Class MainWindow
 
     Private Sub MainWindow_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing
         If myKinect IsNot Nothing Then
+            ' The readers are released before the sensor is closed.
+            If myBodyFrameReader IsNot Nothing Then
+                myBodyFrameReader.Dispose()
+                myBodyFrameReader = Nothing
+            End If
+            If myColorFrameReader IsNot Nothing Then
+                myColorFrameReader.Dispose()
+                myColorFrameReader = Nothing
+            End If
             myKinect.Close()
             myKinect = Nothing
         End If

@@ -179,18 +179,34 @@ Public Class CoordinateMapper
 End Class
 
 Public Class BodyFrameReader
+    Implements IDisposable
+    Private myDisposed As Boolean
     Public Event FrameArrived As EventHandler(Of BodyFrameArrivedEventArgs)
 
     Friend Sub Raise(seconds As Double)
+        ' A disposed reader raises no more frames.
+        If myDisposed Then Return
         RaiseEvent FrameArrived(Me, New BodyFrameArrivedEventArgs(New BodyFrameReference(seconds)))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        myDisposed = True
     End Sub
 End Class
 
 Public Class ColorFrameReader
+    Implements IDisposable
+    Private myDisposed As Boolean
     Public Event FrameArrived As EventHandler(Of ColorFrameArrivedEventArgs)
 
     Friend Sub Raise(seconds As Double)
+        ' A disposed reader raises no more frames.
+        If myDisposed Then Return
         RaiseEvent FrameArrived(Me, New ColorFrameArrivedEventArgs(New ColorFrameReference))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        myDisposed = True
     End Sub
 End Class
 
