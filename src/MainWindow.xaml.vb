@@ -22,7 +22,7 @@ Partial Public Class MainWindow
     Dim point As DepthSpacePoint
     Dim myImage As Image
 
-    Dim flag As Boolean = False
+    Dim myAppleGrabbed As Boolean = False
 
     Private Sub MainWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles MyBase.Loaded
         myKinect = KinectSensor.GetDefault()
@@ -63,11 +63,11 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub myBodyFrameReader_FrameArrived(sender As Object, e As BodyFrameArrivedEventArgs)
-        Using myColorBodyFrame As BodyFrame = e.FrameReference.AcquireFrame()
-            If myColorBodyFrame Is Nothing Then
+        Using myBodyFrame As BodyFrame = e.FrameReference.AcquireFrame()
+            If myBodyFrame Is Nothing Then
                 Return
             End If
-            myColorBodyFrame.GetAndRefreshBodyData(myBodies)
+            myBodyFrame.GetAndRefreshBodyData(myBodies)
         End Using
         ' Markers are redrawn each frame, so old ones are removed first.
         CanvasBody.Children.Clear()
@@ -99,12 +99,12 @@ Partial Public Class MainWindow
         Dim ColorFrameProcessed As Boolean = False
         Using ColorFrame As ColorFrame = e.FrameReference.AcquireFrame()
             If ColorFrame IsNot Nothing Then
-                Dim ColorfraneDescription As FrameDescription = ColorFrame.FrameDescription
+                Dim ColorFrameDescription As FrameDescription = ColorFrame.FrameDescription
 
                 ' A frame is copied only when its size matches the bitmap and buffer created at
                 ' load.
-                If ColorfraneDescription.Width = colorBitmap.PixelWidth AndAlso
-                    ColorfraneDescription.Height = colorBitmap.PixelHeight Then
+                If ColorFrameDescription.Width = colorBitmap.PixelWidth AndAlso
+                    ColorFrameDescription.Height = colorBitmap.PixelHeight Then
                     If ColorFrame.RawColorImageFormat = ColorImageFormat.Bgra Then
                         ColorFrame.CopyRawFrameDataToArray(ColorImagePixelData)
                     Else
@@ -151,7 +151,7 @@ Partial Public Class MainWindow
 
             ' While the hand is closed, the apple follows the right hand every body frame. Once
             ' the hand opens, the apple stays where it was last placed.
-            If flag Then
+            If myAppleGrabbed Then
                 With myImage
                     .Margin = New Thickness(point.X, point.Y, 0, 0)
                 End With
@@ -171,7 +171,7 @@ Partial Public Class MainWindow
         End If
 
         If state = HandState.Open Then
-            flag = False
+            myAppleGrabbed = False
         ElseIf state = HandState.Closed Then
 
             ' The same Image instance is added again on every closed-hand frame. Clearing first
@@ -180,7 +180,7 @@ Partial Public Class MainWindow
             Image1.Source = Nothing
             myImage.Margin = New Thickness(point.X, point.Y, 0, 0)
             appleCanvas.Children.Add(myImage)
-            flag = True
+            myAppleGrabbed = True
 
         End If
 
